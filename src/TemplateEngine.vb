@@ -1,0 +1,199 @@
+' Turns a parsed template into one string: RenderTemplate walks the top-level items and passes
+' anything that is not null, a date or a string to FormatValue, which recurses through
+' dictionaries. Each dictionary entry acts as a command chosen by its key, and can prompt the
+' user, look up a value, compare two renderings, or write and read the variables dictionary. The
+' variables and the depth counter are instance fields, so stored variables carry over between
+' renders on the same engine, and all recursive FormatValue calls share one nesting count.
+Imports System.Text
+
+Public Class TemplateEngine
+    ' Dictionary til variable
+    Dim variables As New Dictionary(Of String, Object)
+    ''' <summary>
+    ''' Raised when FormatValue starts and lowered when it ends, so it counts how many calls are
+    ''' currently open.
+    ''' </summary>
+    Dim depth As Long
+
+    ' ----------------------------------------------------------------
+    ' Konverterer en variable til en tegnstreng
+    Public Function RenderTemplate(ByVal template As String) As String
+        Dim sb As New StringBuilder
+        Dim items = ScriptContext.pr(template)
+
+        ' Rendering goes ahead only when ScriptContext.pp is empty and a result came back;
+        ' otherwise an exception with pp as its message is raised, and that message is empty when
+        ' only the result was missing.
+        If ScriptContext.pp = "" And items IsNot Nothing Then
+            ' Items are read from index 1 through Count.
+            For ii As Long = 1 To items.Count
+                Select Case VarType(items.Item(ii))
+                    Case VariantType.Null
+                        sb.Append(ScriptContext.ng)
+                    Case VariantType.Date
+                        sb.Append(CStr(items.Item(ii)))
+                    Case VariantType.String
+                        sb.Append(CStr(items.Item(ii)))
+                    Case Else
+                        Dim item As Object = items.Item(ii)
+                        sb.Append(FormatValue(item))
+                End Select
+            Next
+        Else
+            Throw New Exception(ScriptContext.pp)
+        End If
+
+        RenderTemplate = sb.ToString
+    End Function
+
+    ' --------------------------------------------------------------------
+    ' Konverterer en variable til en tegnstreng
+    Public Function FormatValue(ByRef value As Object) As String
+
+        Dim sb As New StringBuilder
+        Dim keyO As Object = Nothing
+
+        ' Once 40 nested calls are open, the next call appends ScriptContext.pq instead of its
+        ' value and leaves depth unchanged.
+        If depth > 40 Then
+            sb.Append(ScriptContext.pq)
+        Else
+            depth += 1
+
+            Select Case VarType(value)
+                Case VariantType.Null
+                    sb.Append(ScriptContext.ng)
+                Case VariantType.Date
+                    sb.Append(CStr(value))
+                Case VariantType.String
+                    sb.Append(CStr(value))
+                Case VariantType.Object
+                    ' The key of each entry picks the command; a string value becomes the text in
+                    ' key, and any other value is kept in keyO so the command can read its fields.
+                    If TypeName(value) = "Dictionary`2" Then
+                        Dim keys = value.Keys
+                        For i As Long = 0 To value.Count - 1
+                            Dim key As String = ""
+                            Dim key_ As Object = keys(i)
+                            If VarType(value.Item(key_)) = VariantType.String Then
+                                key = value.Item(key_)
+                            Else
+                                keyO = value.Item(key_)
+                            End If
+                            Select Case LCase(key_)
+                                ' A plain string key adds nothing.
+                                Case "string"
+                                Case "vbnstring"
+                                    ' Asks the user with rendered nv1 as prompt, nv2 as title and
+                                    ' dv as default, and appends the answer.
+                                    sb.Append(InputBox(FormatValue(keyO.Item("nv1")), FormatValue(keyO.Item("nv2")), FormatValue(keyO.Item("dv"))))
+                                Case "vbstr"
+                                    ' dd is the fallback; the list is searched from item 1 for the
+                                    ' first entry whose text matches the rendered value ignoring
+                                    ' case, and that entry's mapped value replaces dd.
+                                    Dim dd As String = FormatValue(keyO.Item("dd"))
+                                    key = LCase(FormatValue(keyO.Item("")))
+                                    For j As Long = 0 To keyO.Item("").Count - 1
+                                        If LCase(keyO.Item("").Item(j + 1).Item("")) = key Then
+                                            dd = FormatValue(keyO.Item("").Item(j + 1).Item(""))
+                                            Exit For
+                                        End If
+                                    Next
+                                    sb.Append(dd)
+                                Case "vbbool"
+                                    ' Stores the rendered nv under the name br, overwriting any
+                                    ' earlier value.
+                                    If variables.ContainsKey(keyO.Item("br")) Then
+                                        variables.Item(keyO.Item("br")) = FormatValue(keyO.Item("nv"))
+                                    Else
+                                        variables.Add(keyO.Item("br"), FormatValue(keyO.Item("nv")))
+                                    End If
+                                Case "vbdec"
+                                    ' The name red must already have been stored by an earlier
+                                    ' vbbool, because Dictionary.Item raises KeyNotFoundException
+                                    ' for an unknown name; an empty stored value falls back to
+                                    ' rendering another field of the entry.
+                                    key = FormatValue(variables.Item(keyO.Item("red")))
+                                    If key = "" Then
+                                        key = FormatValue(keyO.Item(""))
+                                    End If
+                                    sb.Append(key)
+                                Case "vbst"
+                                    Dim nt1 As String = FormatValue(keyO.Item("nt1"))
+                                    Dim nt2 As String = FormatValue(keyO.Item("nt2"))
+                                    Dim ikkeCase = False
+
+                                    ' begynder tests equality ignoring case; the other operators
+                                    ' compare the rendered texts as strings, so ">" with nt1 "10"
+                                    ' and nt2 "9" is false because "1" sorts before "9". An
+                                    ' unknown operator leaves the flag false.
+                                    Select Case LCase(keyO.Item("nt"))
+                                        Case "begynder"
+                                            If LCase(nt1) = LCase(nt2) Then ikkeCase = True
+                                        Case ">"
+                                            If nt1 > nt2 Then ikkeCase = True
+                                        Case "<"
+                                            If nt1 < nt2 Then ikkeCase = True
+                                        Case ">="
+                                            If nt1 >= nt2 Then ikkeCase = True
+                                        Case "<="
+                                            If nt1 <= nt2 Then ikkeCase = True
+                                    End Select
+
+                                    ' tv is rendered when the comparison holds, and fv otherwise.
+                                    If ikkeCase Then
+                                        sb.Append(FormatValue(keyO.Item("tv")))
+                                    Else
+                                        sb.Append(FormatValue(keyO.Item("fv")))
+                                    End If
+
+                                Case "null"
+                                    ' Appends the entry's value without rendering it.
+                                    sb.Append(value.Item(key_))
+                                Case Else
+                                    ' Any other key is shown in upper case with its text in
+                                    ' brackets; a dictionary value becomes its values joined by "
+                                    ' | ", so key tag with values 1 and 2 gives TAG ( 1 | 2 ).
+                                    If TypeName(keyO) = "Dictionary`2" Then
+                                        Dim ks = keyO.Keys
+                                        For j As Long = 0 To keyO.Count - 1
+                                            If j > 0 Then
+                                                key &= " | "
+                                            End If
+                                            key &= CStr(keyO.Item(ks(j)))
+                                        Next
+                                    End If
+                                    sb.Append("" & UCase(key_) & " ( " & key & " )")
+                            End Select
+                        Next
+                    ElseIf TypeName(value) = "Dictionary`2" Then
+                        For Each col In value
+                            sb.Append(FormatValue(col))
+                        Next
+                    End If
+                    keyO = Nothing
+                Case VariantType.Boolean
+                    ' True appends ScriptContext.pl and False appends ScriptContext.pm.
+                    If CBool(value) Then
+                        sb.Append(ScriptContext.pl)
+                    Else
+                        sb.Append(ScriptContext.pm)
+                    End If
+                ' Variants and arrays add nothing.
+                Case VariantType.Variant
+                Case VariantType.Array
+                Case VariantType.Array + VariantType.Variant
+                Case Else
+                    ' Other values, such as numbers, go through CStr, with each carriage return
+                    ' (Chr(13)) replaced by ScriptContext.nc.
+                    sb.Append(Replace(CStr(value), Chr(13), ScriptContext.nc))
+            End Select
+
+            ' Lowered only on a normal return, so depth stays equal to the number of open calls.
+            depth -= 1
+        End If
+
+        FormatValue = sb.ToString
+        sb = Nothing
+    End Function
+End Class
