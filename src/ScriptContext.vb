@@ -28,6 +28,7 @@ Friend Module ScriptContext
     End Function
 
     Private Function ToValue(ByVal token As JToken) As Object
+        If token Is Nothing Then Return Nothing
         Select Case token.Type
             Case JTokenType.Array
                 Dim items As New Collection

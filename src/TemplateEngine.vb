@@ -70,8 +70,8 @@ Public Class TemplateEngine
                 Case VariantType.Object
                     ' The key of each entry picks the command; a string value becomes the text in
                     ' key, and any other value is kept in keyO so the command can read its fields.
-                    If TypeName(value) = "Dictionary`2" Then
-                        Dim keys = value.Keys
+                    If TypeOf value Is Dictionary(Of String, Object) Then
+                        Dim keys = Enumerable.ToList(Of String)(value.Keys)
                         For i As Long = 0 To value.Count - 1
                             Dim key As String = ""
                             Dim key_ As Object = keys(i)
@@ -154,8 +154,8 @@ Public Class TemplateEngine
                                     ' Any other key is shown in upper case with its text in
                                     ' brackets; a dictionary value becomes its values joined by "
                                     ' | ", so key tag with values 1 and 2 gives TAG ( 1 | 2 ).
-                                    If TypeName(keyO) = "Dictionary`2" Then
-                                        Dim ks = keyO.Keys
+                                    If TypeOf keyO Is Dictionary(Of String, Object) Then
+                                        Dim ks = Enumerable.ToList(Of String)(keyO.Keys)
                                         For j As Long = 0 To keyO.Count - 1
                                             If j > 0 Then
                                                 key &= " | "
