@@ -59,6 +59,7 @@ Public Class TemplateEngine
             sb.Append(ScriptContext.pq)
         Else
             depth += 1
+            Try
 
             Select Case VarType(value)
                 Case VariantType.Null
@@ -166,7 +167,7 @@ Public Class TemplateEngine
                                     sb.Append("" & UCase(key_) & " ( " & key & " )")
                             End Select
                         Next
-                    ElseIf TypeName(value) = "Dictionary`2" Then
+                    ElseIf TypeOf value Is Collection Then
                         For Each col In value
                             sb.Append(FormatValue(col))
                         Next
@@ -189,8 +190,11 @@ Public Class TemplateEngine
                     sb.Append(Replace(CStr(value), Chr(13), ScriptContext.nc))
             End Select
 
-            ' Lowered only on a normal return, so depth stays equal to the number of open calls.
-            depth -= 1
+            ' Lowered on every return, also when a command throws, so depth stays equal to the
+            ' number of open calls.
+            Finally
+                depth -= 1
+            End Try
         End If
 
         FormatValue = sb.ToString

@@ -9,6 +9,7 @@ Public Class TemplateEngineTests
         Assert.Equal("TAG ( 1 | 2 )TAG ( text )", Render("[{""tag"":{""a"":1,""b"":2}}, {""tag"":""text""}]"))
         Assert.Equal("raw", Render("[{""null"":""raw""}, {""string"":""x""}]"))
         Assert.Equal("none", Render("[{""vbstr"":{""dd"":""none"","""":[{"""":""a""}]}}]"))
+        Assert.Equal("ab1", Render("[[""a"", [""b"", 1]]]"))
     End Sub
 
     <Fact>
@@ -18,7 +19,9 @@ Public Class TemplateEngineTests
 
         Dim engine As New TemplateEngine()
         Dim vbdec = "{""vbdec"":{""red"":""x"","""":""fallback""}}"
-        Assert.Throws(Of KeyNotFoundException)(Function() engine.RenderTemplate("[" & vbdec & "]"))
+        For failure As Integer = 1 To 41
+            Assert.Throws(Of KeyNotFoundException)(Function() engine.RenderTemplate("[" & vbdec & "]"))
+        Next
         Assert.Equal("hi", engine.RenderTemplate("[{""vbbool"":{""br"":""x"",""nv"":""hi""}}," & vbdec & "]"))
         Assert.Equal("fallback", engine.RenderTemplate("[{""vbbool"":{""br"":""x"",""nv"":""""}}," & vbdec & "]"))
     End Sub
