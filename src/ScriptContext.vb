@@ -1,28 +1,29 @@
 ''' <summary>
 ''' Parses a template's JSON with Newtonsoft.Json and holds the texts that TemplateEngine renders:
-''' ng for null, pl and pm for true and false, pq where the nesting is cut off, and nc in place of
-''' a carriage return. pp holds the parser's message after a failed parse and "" after a good one.
+''' NullText for null, TrueText and FalseText for true and false, CutOffText where the nesting is
+''' cut off, and LineBreak in place of a carriage return. ParseError holds the parser's message
+''' after a failed parse and "" after a good one.
 ''' </summary>
 Friend Module ScriptContext
-    Friend pp As String = ""
-    Friend Const ng As String = "null"
-    Friend Const pl As String = "true"
-    Friend Const pm As String = "false"
-    Friend Const pq As String = "..."
-    Friend Const nc As String = vbLf
+    Friend ParseError As String = ""
+    Friend Const NullText As String = "null"
+    Friend Const TrueText As String = "true"
+    Friend Const FalseText As String = "false"
+    Friend Const CutOffText As String = "..."
+    Friend Const LineBreak As String = vbLf
 
     ''' <summary>
     ''' Returns the parsed template as values (arrays as 1-based Collection, objects as
     ''' Dictionary(Of String, Object), null as DBNull.Value), or Nothing when parsing fails. The
     ''' reader's depth cap is lifted so that TemplateEngine's own nesting guard applies.
     ''' </summary>
-    Friend Function pr(ByVal template As String) As Object
-        pp = ""
+    Friend Function Parse(ByVal template As String) As Object
+        ParseError = ""
         Try
             Dim settings As New JsonSerializerSettings With {.MaxDepth = Nothing, .DateParseHandling = DateParseHandling.None}
             Return ToValue(JsonConvert.DeserializeObject(Of JToken)(template, settings))
         Catch ex As JsonException
-            pp = ex.Message
+            ParseError = ex.Message
             Return Nothing
         End Try
     End Function

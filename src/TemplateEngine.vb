@@ -19,17 +19,17 @@ Public Class TemplateEngine
     ' Konverterer en variable til en tegnstreng
     Public Function RenderTemplate(ByVal template As String) As String
         Dim sb As New StringBuilder
-        Dim items = ScriptContext.pr(template)
+        Dim items = ScriptContext.Parse(template)
 
-        ' Rendering goes ahead only when ScriptContext.pp is empty and a result came back;
-        ' otherwise an exception with pp as its message is raised, and that message is empty when
-        ' only the result was missing.
-        If ScriptContext.pp = "" And items IsNot Nothing Then
+        ' Rendering goes ahead only when ScriptContext.ParseError is empty and a result came
+        ' back; otherwise an exception with ParseError as its message is raised, and that message
+        ' is empty when only the result was missing.
+        If ScriptContext.ParseError = "" And items IsNot Nothing Then
             ' Items are read from index 1 through Count.
             For ii As Long = 1 To items.Count
                 Select Case VarType(items.Item(ii))
                     Case VariantType.Null
-                        sb.Append(ScriptContext.ng)
+                        sb.Append(ScriptContext.NullText)
                     Case VariantType.Date
                         sb.Append(CStr(items.Item(ii)))
                     Case VariantType.String
@@ -40,7 +40,7 @@ Public Class TemplateEngine
                 End Select
             Next
         Else
-            Throw New Exception(ScriptContext.pp)
+            Throw New Exception(ScriptContext.ParseError)
         End If
 
         RenderTemplate = sb.ToString
@@ -53,17 +53,17 @@ Public Class TemplateEngine
         Dim sb As New StringBuilder
         Dim keyO As Object = Nothing
 
-        ' Once 40 nested calls are open, the next call appends ScriptContext.pq instead of its
-        ' value and leaves depth unchanged.
+        ' Once 40 nested calls are open, the next call appends ScriptContext.CutOffText instead
+        ' of its value and leaves depth unchanged.
         If depth > 40 Then
-            sb.Append(ScriptContext.pq)
+            sb.Append(ScriptContext.CutOffText)
         Else
             depth += 1
             Try
 
             Select Case VarType(value)
                 Case VariantType.Null
-                    sb.Append(ScriptContext.ng)
+                    sb.Append(ScriptContext.NullText)
                 Case VariantType.Date
                     sb.Append(CStr(value))
                 Case VariantType.String
@@ -174,11 +174,12 @@ Public Class TemplateEngine
                     End If
                     keyO = Nothing
                 Case VariantType.Boolean
-                    ' True appends ScriptContext.pl and False appends ScriptContext.pm.
+                    ' True appends ScriptContext.TrueText and False appends
+                    ' ScriptContext.FalseText.
                     If CBool(value) Then
-                        sb.Append(ScriptContext.pl)
+                        sb.Append(ScriptContext.TrueText)
                     Else
-                        sb.Append(ScriptContext.pm)
+                        sb.Append(ScriptContext.FalseText)
                     End If
                 ' Variants and arrays add nothing.
                 Case VariantType.Variant
@@ -186,8 +187,8 @@ Public Class TemplateEngine
                 Case VariantType.Array + VariantType.Variant
                 Case Else
                     ' Other values, such as numbers, go through CStr, with each carriage return
-                    ' (Chr(13)) replaced by ScriptContext.nc.
-                    sb.Append(Replace(CStr(value), Chr(13), ScriptContext.nc))
+                    ' (Chr(13)) replaced by ScriptContext.LineBreak.
+                    sb.Append(Replace(CStr(value), Chr(13), ScriptContext.LineBreak))
             End Select
 
             ' Lowered on every return, also when a command throws, so depth stays equal to the
