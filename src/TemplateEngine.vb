@@ -122,7 +122,7 @@ Public Class TemplateEngine
                                 Case "vbst"
                                     Dim nt1 As String = FormatValue(keyO.Item("nt1"))
                                     Dim nt2 As String = FormatValue(keyO.Item("nt2"))
-                                    Dim ikkeCase = False
+                                    Dim conditionHolds = False
 
                                     ' begynder tests equality ignoring case; the other operators
                                     ' compare the rendered texts as strings, so ">" with nt1 "10"
@@ -130,19 +130,19 @@ Public Class TemplateEngine
                                     ' unknown operator leaves the flag false.
                                     Select Case LCase(keyO.Item("nt"))
                                         Case "begynder"
-                                            If LCase(nt1) = LCase(nt2) Then ikkeCase = True
+                                            If LCase(nt1) = LCase(nt2) Then conditionHolds = True
                                         Case ">"
-                                            If nt1 > nt2 Then ikkeCase = True
+                                            If nt1 > nt2 Then conditionHolds = True
                                         Case "<"
-                                            If nt1 < nt2 Then ikkeCase = True
+                                            If nt1 < nt2 Then conditionHolds = True
                                         Case ">="
-                                            If nt1 >= nt2 Then ikkeCase = True
+                                            If nt1 >= nt2 Then conditionHolds = True
                                         Case "<="
-                                            If nt1 <= nt2 Then ikkeCase = True
+                                            If nt1 <= nt2 Then conditionHolds = True
                                     End Select
 
                                     ' tv is rendered when the comparison holds, and fv otherwise.
-                                    If ikkeCase Then
+                                    If conditionHolds Then
                                         sb.Append(FormatValue(keyO.Item("tv")))
                                     Else
                                         sb.Append(FormatValue(keyO.Item("fv")))
