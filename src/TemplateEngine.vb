@@ -35,8 +35,7 @@ Public Class TemplateEngine
                     Case VariantType.String
                         sb.Append(CStr(items.Item(ii)))
                     Case Else
-                        Dim item As Object = items.Item(ii)
-                        sb.Append(FormatValue(item))
+                        sb.Append(FormatValue(items.Item(ii)))
                 End Select
             Next
         Else
@@ -164,7 +163,7 @@ Public Class TemplateEngine
                                             key &= CStr(keyO.Item(ks(j)))
                                         Next
                                     End If
-                                    sb.Append("" & UCase(key_) & " ( " & key & " )")
+                                    sb.Append(UCase(key_) & " ( " & key & " )")
                             End Select
                         Next
                     ElseIf TypeOf value Is Collection Then
@@ -172,7 +171,6 @@ Public Class TemplateEngine
                             sb.Append(FormatValue(col))
                         Next
                     End If
-                    keyO = Nothing
                 Case VariantType.Boolean
                     ' True appends ScriptContext.TrueText and False appends
                     ' ScriptContext.FalseText.
@@ -199,6 +197,5 @@ Public Class TemplateEngine
         End If
 
         FormatValue = sb.ToString
-        sb = Nothing
     End Function
 End Class
