@@ -185,8 +185,8 @@ Public Class TemplateEngine
                 Case VariantType.Array + VariantType.Variant
                 Case Else
                     ' Other values, such as numbers, go through CStr, with each carriage return
-                    ' (Chr(13)) replaced by ScriptContext.LineBreak.
-                    sb.Append(Replace(CStr(value), Chr(13), ScriptContext.LineBreak))
+                    ' (vbCr) replaced by ScriptContext.LineBreak.
+                    sb.Append(Replace(CStr(value), vbCr, ScriptContext.LineBreak))
             End Select
 
             ' Lowered on every return, also when a command throws, so depth stays equal to the
