@@ -178,7 +178,7 @@ Public Class SearchIndex
                     words.Add(New Token(current.ToString().ToLower(), index))
                     parts.Add(New Token(current.ToString(), index))
                 End If
-                parts.Add((New Token(ch, index)))
+                parts.Add(New Token(ch, index))
 
                 current = New StringBuilder()
             End If
